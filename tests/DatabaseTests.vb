@@ -99,6 +99,7 @@ Public Class DatabaseTests
     File.WriteAllText(Path.Combine(sdk, "bin", "managed dll"), "")
     Assert.True(Config.TyroEftposAvailable())
     Directory.Delete(sdk, True)
+    My.Computer.Registry.LocalMachine.DeleteSubKeyTree("SOFTWARE\Tyro Payments AMP")
   End Sub
 
   <Fact>
