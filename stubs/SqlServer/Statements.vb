@@ -3,6 +3,7 @@
 ' lacks translated: IDENTITY columns, an INSERT without a column list that skips one, TOP n and IF [NOT] EXISTS.
 Partial Public Class Session
   Private Const Options As RegexOptions = RegexOptions.IgnoreCase Or RegexOptions.Singleline
+  Private Const TopPattern As String = "\bSELECT\s+TOP\s*\(?\s*(\d+)\s*\)?"
   Private Const Name As String = "\s+(?:\[(?<name>(?:[^\]]|\]\])+)\]|(?<name>\w+))"
 
   Private Sub Batch(sql As String, parameters As Dictionary(Of String, Object))
@@ -84,12 +85,12 @@ Partial Public Class Session
   Private Shared Function Translate(sql As String, connection As SqliteConnection) As String
     sql = Regex.Replace(sql, "(\[?\w+\]?)\s+INT(EGER)?(\s+NOT\s+NULL)?\s+IDENTITY(\s*\(\s*\d+\s*,\s*\d+\s*\))?(\s+NOT\s+NULL|\s+PRIMARY\s+KEY)*",
                         "$1 INTEGER PRIMARY KEY AUTOINCREMENT", Options)
-    Dim top As Match = Regex.Match(sql, "\bSELECT\s+TOP\s*\(?\s*(\d+)\s*\)?", Options)
+    Dim top As Match = Regex.Match(sql, TopPattern, Options)
     While top.Success
       Dim ending As Integer = ClosingParenthesis(sql, top.Index + top.Length)
       sql = sql.Substring(0, top.Index) & "SELECT " & sql.Substring(top.Index + top.Length, ending - top.Index - top.Length) &
             " LIMIT " & top.Groups(1).Value & sql.Substring(ending)
-      top = Regex.Match(sql, "\bSELECT\s+TOP\s*\(?\s*(\d+)\s*\)?", Options)
+      top = Regex.Match(sql, TopPattern, Options)
     End While
     Dim insert As Match = Regex.Match(sql, "^\s*INSERT\s+INTO\s+\[?(\w+)\]?\s+VALUES\b", Options)
     If insert.Success Then
