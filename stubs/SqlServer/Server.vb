@@ -76,13 +76,18 @@ Public Class Server
     File.Delete(FileOf(listed))
   End Sub
 
-  ''' <summary>Opens a listed database, with the server's lists attached as "sys".</summary>
-  Public Function Open(database As String) As SqliteConnection
+  ''' <summary>The database's name as listed; error 911 where it is not there.</summary>
+  Public Function Existing(database As String) As String
     Dim listed As String = Resolve(database)
     If listed Is Nothing Then
       Throw New ServerException(911, String.Format("Database '{0}' does not exist. Make sure that the name is entered correctly.", database))
     End If
-    Dim connection As New SqliteConnection(String.Format("Data Source={0};FailIfMissing=True;Default Timeout=30", FileOf(listed)))
+    Return listed
+  End Function
+
+  ''' <summary>Opens a listed database, with the server's lists attached as "sys".</summary>
+  Public Function Open(database As String) As SqliteConnection
+    Dim connection As New SqliteConnection(String.Format("Data Source={0};FailIfMissing=True;Default Timeout=30", FileOf(Existing(database))))
     connection.Open()
     Using attach As New SqliteCommand("ATTACH DATABASE @file AS sys", connection)
       attach.Parameters.AddWithValue("@file", ServerFile)

@@ -34,8 +34,7 @@ Partial Public Class Session
       Dim target As String = command.Groups("name").Value.Replace("]]", "]")
       Select Case Regex.Replace(command.Groups("verb").Value.ToUpper(), "\s+", " ")
         Case "USE"
-          Dim listed As String = server.Resolve(target)
-          If listed Is Nothing Then Throw New ServerException(911, String.Format("Database '{0}' does not exist. Make sure that the name is entered correctly.", target))
+          Dim listed As String = server.Existing(target)
           EnvChange(1, BVarChar(listed), BVarChar(database))
           database = listed
         Case "CREATE DATABASE"
