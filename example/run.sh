@@ -10,7 +10,7 @@ data=$(mktemp -d)
 mono ../stubs/SqlServer/bin/Debug/net48/SqlServer.exe 0 "$data" \
   YOUR_ADMIN_DB_USER:YOUR_DEFAULT_DB_PASSWORD YOUR_REPORT_DB_USER:YOUR_REPORT_DB_PASSWORD > "$data/server.out" &
 server=$!
-trap 'kill $server 2>/dev/null; wait $server 2>/dev/null || true; rm -rf "$data"' EXIT
+trap 'set +e; kill $server 2>/dev/null; wait $server 2>/dev/null; rm -rf "$data"' EXIT
 until grep -q listening "$data/server.out"; do
   kill -0 $server
   sleep 0.2
