@@ -318,7 +318,7 @@ namespace MPLicense
         public static bool ComputerSyncs {
             [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
             get {
-                return Conversions.ToBoolean(GetRegistryValue(GetText(3262)));
+                return Conversions.ToBoolean(GetRegistryValue(GetText(3262), "False"));
             }
         }
 
@@ -923,7 +923,7 @@ namespace MPLicense
                 command.Connection.Open();
                 object result = command.ExecuteScalar();
                 command.Connection.Close();
-                if (result == null)
+                if (result == null || result is DBNull)
                     nextDate = DateTime.MinValue;
                 else
                     nextDate = Conversions.ToDate(result);
@@ -941,7 +941,7 @@ namespace MPLicense
                 command.Connection.Open();
                 object result = command.ExecuteScalar();
                 command.Connection.Close();
-                if (result == null)
+                if (result == null || result is DBNull)
                     nextDateTime = GetText(10178);
                 else
                     nextDateTime = string.Format(GetText(10188), Conversions.ToDate(result), Conversions.ToDate(result).ToShortDateString(), Conversions.ToDate(result));

@@ -352,7 +352,7 @@ Public Partial Class Config
 
   Public Shared ReadOnly Property ComputerSyncs As Boolean
     Get
-      Return CBool(GetRegistryValue("ComputerSyncs"))
+      Return CBool(GetRegistryValue("ComputerSyncs", "False"))
     End Get
   End Property
   Public Shared ReadOnly Property SyncTransport As String
@@ -674,7 +674,7 @@ Public Partial Class Config
     Return sc
   End Function
   Public Shared Function getIsNetworkVersion() As Boolean
-    Return GetRegistryValue("NetworkVersion").ToLower = "false"
+    Return GetRegistryValue("NetworkVersion").ToLower = "true"
   End Function
 
   Public Shared Function getUpdaterArguments(UpdateScopes As Boolean, DBVersionMin As Integer) As String
@@ -953,7 +953,7 @@ Public Partial Class Config
       Dim Answer As Object = Command.ExecuteScalar
       Command.Connection.Close()
 
-      If IsNothing(Answer) Then
+      If IsNothing(Answer) OrElse IsDBNull(Answer) Then
         Return DateTime.MinValue
       End If
       Return CDate(Answer)
@@ -966,7 +966,7 @@ Public Partial Class Config
       Command.Connection.Open()
       Dim Answer As Object = Command.ExecuteScalar
       Command.Connection.Close()
-      If IsNothing(Answer) Then
+      If IsNothing(Answer) OrElse IsDBNull(Answer) Then
         Return "NoDate"
       End If
       Return String.Format("{0}", CDate(Answer), CDate(Answer).ToShortDateString(), CDate(Answer))

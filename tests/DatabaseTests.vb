@@ -187,6 +187,10 @@ Public Class DatabaseTests
     Assert.Equal(appointment.ToString(), Config.GetNextAppointmentDateTime(client))
     Assert.Equal(DateTime.MinValue, Config.GetNextAppointmentDate(Guid.NewGuid()))
     Assert.Equal("NoDate", Config.GetNextAppointmentDateTime(Guid.NewGuid()))
+    Dim unbooked As Guid = Guid.NewGuid()
+    Run(Config.getDBCommand(), "INSERT INTO Clients (GUID) VALUES (@p0)", unbooked.ToString())
+    Assert.Equal(DateTime.MinValue, Config.GetNextAppointmentDate(unbooked))
+    Assert.Equal("NoDate", Config.GetNextAppointmentDateTime(unbooked))
   End Sub
 
   <Fact>
