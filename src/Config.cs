@@ -163,7 +163,8 @@ namespace MPLicense
             {
                 RegistryBase_App = string.Format(GetText(2298), BaseValue);
                 RegistryBase_User = string.Format(GetText(2386), BaseValue);
-                exists = MyComputer.Registry.LocalMachine.OpenSubKey(string.Format(GetText(2472), BaseValue)) != null;
+                using (RegistryKey key = MyComputer.Registry.LocalMachine.OpenSubKey(string.Format(GetText(2472), BaseValue)))
+                    exists = key != null;
             }
             catch (Exception)
             {
@@ -917,6 +918,7 @@ namespace MPLicense
         public static DateTime GetNextAppointmentDate(Guid ClientGUID) {
             DateTime nextDate;
             using (IDbCommand command = getDBCommand())
+            using (command.Connection)
             {
                 command.CommandType = CommandType.Text;
                 command.CommandText = string.Format(GetText(9516), ClientGUID);
@@ -935,6 +937,7 @@ namespace MPLicense
         {
             string nextDateTime;
             using (IDbCommand command = getDBCommand())
+            using (command.Connection)
             {
                 command.CommandType = CommandType.Text;
                 command.CommandText = string.Format(GetText(9842), ClientGUID);
@@ -976,7 +979,8 @@ namespace MPLicense
         public static string getInstanceName()
         {
             string instanceName;
-            IDbCommand command = getAdminCommandForLocalSQLServer();
+            using (IDbCommand command = getAdminCommandForLocalSQLServer())
+            using (command.Connection)
             try
             {
                 command.CommandText = GetText(10302);
@@ -1130,7 +1134,9 @@ namespace MPLicense
 
         static int QueryNextInvoiceID() {
             int nextID;
-            object result = new UnitOfWork(XpoDefault.DataLayer).ExecuteScalar(GetText(16518));
+            object result;
+            using (UnitOfWork unitOfWork = new UnitOfWork(XpoDefault.DataLayer))
+                result = unitOfWork.ExecuteScalar(GetText(16518));
             if (Versioned.IsNumeric(result))
                 nextID = Conversions.ToInteger(result);
             else
@@ -1155,7 +1161,9 @@ namespace MPLicense
         static int QueryNextPaymentID()
         {
             int nextID;
-            object result = new UnitOfWork(XpoDefault.DataLayer).ExecuteScalar(GetText(16748));
+            object result;
+            using (UnitOfWork unitOfWork = new UnitOfWork(XpoDefault.DataLayer))
+                result = unitOfWork.ExecuteScalar(GetText(16748));
             if (Versioned.IsNumeric(result))
                 nextID = Conversions.ToInteger(result);
             else
@@ -1178,7 +1186,9 @@ namespace MPLicense
 
         static int QueryNextInvoiceIDByLocationID(int locationID) {
             int nextID;
-            object result = new UnitOfWork(XpoDefault.DataLayer).ExecuteScalar(GetText(16978) + Conversions.ToString(locationID));
+            object result;
+            using (UnitOfWork unitOfWork = new UnitOfWork(XpoDefault.DataLayer))
+                result = unitOfWork.ExecuteScalar(GetText(16978) + Conversions.ToString(locationID));
             if (Versioned.IsNumeric(result))
                 nextID = Conversions.ToInteger(result);
             else
@@ -1202,7 +1212,9 @@ namespace MPLicense
 
         static int QueryNextPaymentIDByLocationID(int locationID) {
             int nextID;
-            object result = new UnitOfWork(XpoDefault.DataLayer).ExecuteScalar(GetText(17202) + Conversions.ToString(locationID));
+            object result;
+            using (UnitOfWork unitOfWork = new UnitOfWork(XpoDefault.DataLayer))
+                result = unitOfWork.ExecuteScalar(GetText(17202) + Conversions.ToString(locationID));
             if (Versioned.IsNumeric(result))
                 nextID = Conversions.ToInteger(result);
             else
@@ -1226,7 +1238,9 @@ namespace MPLicense
 
         static int QueryNextRefundID() {
             int nextID;
-            object result = new UnitOfWork(XpoDefault.DataLayer).ExecuteScalar(GetText(17426));
+            object result;
+            using (UnitOfWork unitOfWork = new UnitOfWork(XpoDefault.DataLayer))
+                result = unitOfWork.ExecuteScalar(GetText(17426));
             if (Versioned.IsNumeric(result))
                 nextID = Conversions.ToInteger(result);
             else
@@ -1249,7 +1263,9 @@ namespace MPLicense
 
         static int QueryNextRefundIDByLocationID(int locationID) {
             int nextID;
-            object result = new UnitOfWork(XpoDefault.DataLayer).ExecuteScalar(GetText(17656) + Conversions.ToString(locationID));
+            object result;
+            using (UnitOfWork unitOfWork = new UnitOfWork(XpoDefault.DataLayer))
+                result = unitOfWork.ExecuteScalar(GetText(17656) + Conversions.ToString(locationID));
             if (Versioned.IsNumeric(result))
                 nextID = Conversions.ToInteger(result);
             else

@@ -213,9 +213,10 @@ Public Partial Class Config
     Try
       RegistryBase_App = String.Format("HKEY_LOCAL_MACHINE\SOFTWARE\Microsoft\{0}", BaseValue)
       RegistryBase_User = String.Format("HKEY_CURRENT_USER\Software\VB and VBA Program Settings\{0}", BaseValue)
-      Dim rk As RegistryKey = My.Computer.Registry.LocalMachine.OpenSubKey(String.Format("SOFTWARE\Microsoft\{0}", BaseValue))
+      Using rk As RegistryKey = My.Computer.Registry.LocalMachine.OpenSubKey(String.Format("SOFTWARE\Microsoft\{0}", BaseValue))
 
       Return ((rk) IsNot Nothing)
+      End Using
     Catch ex As Exception
       Return False
     End Try
@@ -943,7 +944,7 @@ Public Partial Class Config
   End Function
 #End Region
   Public Shared Function GetNextAppointmentDate(ClientGUID As Guid) As DateTime
-    Using Command As IDbCommand = getDBCommand()
+    Using Command As IDbCommand = getDBCommand(), cn As IDbConnection = Command.Connection
       Command.CommandType = CommandType.Text
       Command.CommandText = String.Format("Select NEXT_APPOINTMENT_DATE from Clients WHERE GUID = '{0}'", ClientGUID)
 
@@ -960,7 +961,7 @@ Public Partial Class Config
     End Using
   End Function
   Public Shared Function GetNextAppointmentDateTime(ClientGUID As Guid) As String
-    Using Command As IDbCommand = getDBCommand()
+    Using Command As IDbCommand = getDBCommand(), cn As IDbConnection = Command.Connection
       Command.CommandType = CommandType.Text
       Command.CommandText = String.Format("Select NEXT_APPOINTMENT_DATE from Clients WHERE GUID = '{0}'", ClientGUID)
       Command.Connection.Open()
@@ -994,11 +995,12 @@ Public Partial Class Config
   Public Shared Function getInstanceName() As String
     Dim Name As String
     Try
-      Dim Command As IDbCommand = getAdminCommandForLocalSQLServer()
+      Using Command As IDbCommand = getAdminCommandForLocalSQLServer(), cn As IDbConnection = Command.Connection
       Command.CommandText = "SELECT OptionValue FROM DBOptions WHERE OptionKey = 'SessionName'"
       Command.Connection.Open()
       Name = CStr(Command.ExecuteScalar)
       Command.Connection.Close()
+      End Using
       Name = "Login to " & Name
     Catch ex As Exception
       Name = String.Empty
@@ -1161,7 +1163,7 @@ Public Partial Class Config
 
 
   Private Shared Function getMaxInvoiceID() As Integer
-    Dim uo As New UnitOfWork(XpoDefault.DataLayer)
+    Using uo As New UnitOfWork(XpoDefault.DataLayer)
     Dim answer As Object
     answer = uo.ExecuteScalar("Select MAX(InvoiceID) FROM Invoice")
     If IsNumeric(answer) Then
@@ -1169,6 +1171,7 @@ Public Partial Class Config
     Else
       Return 1
     End If
+    End Using
   End Function
 
 #End Region ' IncrementInvoiceID
@@ -1183,7 +1186,7 @@ Public Partial Class Config
 
   Private Shared Function getMaxPaymentID() As Integer
     Dim answer As Object
-    Dim uo As New UnitOfWork(XpoDefault.DataLayer)
+    Using uo As New UnitOfWork(XpoDefault.DataLayer)
 
     answer = uo.ExecuteScalar("Select MAX(PaymentID) FROM Payment")
     If IsNumeric(answer) Then
@@ -1191,6 +1194,7 @@ Public Partial Class Config
     Else
       Return 1
     End If
+    End Using
   End Function
 
 
@@ -1204,7 +1208,7 @@ Public Partial Class Config
 
   Private Shared Function getMaxInvoiceIDByLocationID(ByVal LocationID As Integer) As Integer
     Dim answer As Object
-    Dim uo As New UnitOfWork(XpoDefault.DataLayer)
+    Using uo As New UnitOfWork(XpoDefault.DataLayer)
 
     answer = uo.ExecuteScalar("Select MAX(InvoiceID) FROM Invoice WHERE LOCATIONID = " & CStr(LocationID))
     If IsNumeric(answer) Then
@@ -1212,6 +1216,7 @@ Public Partial Class Config
     Else
       Return 1
     End If
+    End Using
   End Function
 
   Public Shared Function GetNextPaymentIDByLocationID(LocationID As Integer) As Integer
@@ -1224,7 +1229,7 @@ Public Partial Class Config
 
   Private Shared Function getMaxPaymentIDByLocationID(ByVal LocationID As Integer) As Integer
     Dim answer As Object
-    Dim uo As New UnitOfWork(XpoDefault.DataLayer)
+    Using uo As New UnitOfWork(XpoDefault.DataLayer)
 
     answer = uo.ExecuteScalar("Select MAX(PaymentID) FROM Payment WHERE LOCATIONID = " & CStr(LocationID))
     If IsNumeric(answer) Then
@@ -1232,6 +1237,7 @@ Public Partial Class Config
     Else
       Return 1
     End If
+    End Using
   End Function
 
 #End Region
@@ -1249,13 +1255,14 @@ Public Partial Class Config
 
   Private Shared Function getMaxRefundID() As Integer
     Dim answer As Object
-    Dim uo As New UnitOfWork(XpoDefault.DataLayer)
+    Using uo As New UnitOfWork(XpoDefault.DataLayer)
     answer = uo.ExecuteScalar("Select MAX(RefundID) FROM Refund")
     If IsNumeric(answer) Then
       Return CInt(answer)
     Else
       Return 1
     End If
+    End Using
   End Function
 
   Public Shared Function GetNextRefundIDByLocationID(LocationID As Integer) As Integer
@@ -1268,13 +1275,14 @@ Public Partial Class Config
 
   Private Shared Function getMaxRefundIDByLocationID(LocationID As Integer) As Integer
     Dim answer As Object
-    Dim uo As New UnitOfWork(XpoDefault.DataLayer)
+    Using uo As New UnitOfWork(XpoDefault.DataLayer)
     answer = uo.ExecuteScalar("Select MAX(RefundID) FROM Refund WHERE LOCATIONID = " & CStr(LocationID))
     If IsNumeric(answer) Then
       Return CInt(answer)
     Else
       Return 1
     End If
+    End Using
   End Function
 #End Region 'End - IncrementID - Refunds
 

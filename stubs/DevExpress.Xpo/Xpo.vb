@@ -1,6 +1,7 @@
 ' Stand-in for DevExpress XPO (not served by any registry here), written from the calls that src/Config.vb
 ' and its host program make: a connection string for SQL Server, the default data layer made from it, and
-' UnitOfWork.ExecuteScalar, which runs its SQL on that server through System.Data.SqlClient.
+' UnitOfWork.ExecuteScalar, which runs its SQL on that server through System.Data.SqlClient. UnitOfWork is a
+' Component, so that its callers can dispose of it; it holds no connection between calls.
 Imports System.Data.SqlClient
 
 Namespace DevExpress.Xpo.DB
@@ -39,6 +40,7 @@ Namespace DevExpress.Xpo
   End Class
 
   Public Class UnitOfWork
+    Inherits System.ComponentModel.Component
     Private ReadOnly layer As SqlDataLayer
 
     Public Sub New(dataLayer As SqlDataLayer)
