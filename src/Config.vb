@@ -435,17 +435,17 @@ Public Partial Class Config
       End Try
     End If
     If My.Computer.Registry.GetValue(registryBase, keyToSet, "").Equals(valueToSet) Then
-      Dim wowkey As RegistryKey = Nothing
+      Dim userKey As RegistryKey = Nothing
       Try
-        Dim wowbase As String = Mid(registryUserSettings, 19)
-        wowkey = My.Computer.Registry.CurrentUser.OpenSubKey(wowbase, True)
-        If wowkey IsNot Nothing Then
-          wowkey.DeleteValue(keyToSet)
+        Dim subKeyName As String = Mid(registryUserSettings, 19)
+        userKey = My.Computer.Registry.CurrentUser.OpenSubKey(subKeyName, True)
+        If userKey IsNot Nothing Then
+          userKey.DeleteValue(keyToSet)
         End If
       Catch ex As ArgumentException
       Finally
-        If IsNothing(wowkey) = False Then
-          wowkey.Close()
+        If IsNothing(userKey) = False Then
+          userKey.Close()
         End If
       End Try
     Else
