@@ -150,19 +150,19 @@ Public Partial Class Config
   Private Shared Function ScrambleString(ByVal StringToReverse As String) As String
     Dim sReversed As String
     Dim ctr As Integer
-    Dim ctr2 As Integer
+    Dim length As Integer
 
     sReversed = ""
 
-    ctr2 = StringToReverse.Length
-    ctr = ctr2
+    length = StringToReverse.Length
+    ctr = length
 
     Do Until ctr < 1
       sReversed = sReversed & Mid(StringToReverse, ctr, 1)
       ctr = ctr - 2
     Loop
 
-    ctr = ctr2 - 1
+    ctr = length - 1
 
     ' Continue the reverse process
     Do Until ctr < 1
@@ -176,26 +176,26 @@ Public Partial Class Config
   ''' <summary>
   ''' Restores a string scrambled by ScrambleString
   ''' </summary>
-  Private Shared Function UnscrambleString(ByVal OriginalString As String) As String
+  Private Shared Function UnscrambleString(ByVal ScrambledString As String) As String
     Dim ResultString As String
-    Dim oDD As Integer
+    Dim half As Integer
     Dim nCount As Integer
-    Dim oMod As Integer
+    Dim odd As Integer
 
     ResultString = ""
 
-    oMod = OriginalString.Length Mod 2
-    oDD = OriginalString.Length \ 2
+    odd = ScrambledString.Length Mod 2
+    half = ScrambledString.Length \ 2
 
-    nCount = oDD + oMod
+    nCount = half + odd
     Do Until nCount < 1
-      If oMod = 0 Then
-        ResultString += Mid$(OriginalString, nCount + oDD, 1)
+      If odd = 0 Then
+        ResultString += Mid$(ScrambledString, nCount + half, 1)
       End If
-      ResultString += Mid$(OriginalString, nCount, 1)
+      ResultString += Mid$(ScrambledString, nCount, 1)
 
-      If oMod = 1 And nCount <> 1 Then
-        ResultString += Mid$(OriginalString, nCount + oDD, 1)
+      If odd = 1 And nCount <> 1 Then
+        ResultString += Mid$(ScrambledString, nCount + half, 1)
       End If
       nCount -= 1
     Loop
