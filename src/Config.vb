@@ -215,7 +215,7 @@ Public Partial Class Config
       RegistryBase_User = String.Format("HKEY_CURRENT_USER\Software\VB and VBA Program Settings\{0}", BaseValue)
       Using rk As RegistryKey = My.Computer.Registry.LocalMachine.OpenSubKey(String.Format("SOFTWARE\Microsoft\{0}", BaseValue))
 
-      Return ((rk) IsNot Nothing)
+      Return rk IsNot Nothing
       End Using
     Catch ex As Exception
       Return False
@@ -261,8 +261,7 @@ Public Partial Class Config
       End If
       Return PW
     Catch ex As Exception
-      Dim PW As String = "YOUR_DEFAULT_DB_PASSWORD"
-      Return PW
+      Return "YOUR_DEFAULT_DB_PASSWORD"
     End Try
   End Function
 
@@ -278,8 +277,7 @@ Public Partial Class Config
       End If
       Return PW
     Catch ex As Exception
-      Dim PW As String = "YOUR_DEFAULT_DB_PASSWORD"
-      Return PW
+      Return "YOUR_DEFAULT_DB_PASSWORD"
     End Try
   End Function
   Public Shared Function getNetworkDBUsername() As String
@@ -970,7 +968,7 @@ Public Partial Class Config
       If IsNothing(Answer) OrElse IsDBNull(Answer) Then
         Return "NoDate"
       End If
-      Return String.Format("{0}", CDate(Answer), CDate(Answer).ToShortDateString(), CDate(Answer))
+      Return String.Format("{0}", CDate(Answer))
     End Using
   End Function
 
