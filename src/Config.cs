@@ -1344,7 +1344,7 @@ namespace MPLicense
 
             public static string GetDescription(Config.GoogleSyncIncludes enumValue)
             {
-                return MPLicense.Config.GoogleSyncIncludesMetaData.Descriptions[Array.IndexOf<Config.GoogleSyncIncludes>(MPLicense.Config.GoogleSyncIncludesMetaData.Values, enumValue)];
+                return Descriptions[Array.IndexOf(Values, enumValue)];
             }
 
             internal static void InitializeMetaDataModule()
